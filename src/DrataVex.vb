@@ -1178,8 +1178,9 @@ Public Class DrataVex
             ' Clears the flag so a caller waiting on it is not left blocked until its own timeout.
             oSelf.ReadBufferInUse = False
             ' Clearing the field lets the next SerialInit create a new thread. SerialReadData then
-            ' reports NoReadThread until that happens.
-            tReadThread = Nothing
+            ' reports NoReadThread until that happens. Only this thread is cleared: SerialInit may
+            ' already have stored a new thread in the field.
+            System.Threading.Interlocked.CompareExchange(tReadThread, Nothing, System.Threading.Thread.CurrentThread)
         End Try
     End Sub
 
