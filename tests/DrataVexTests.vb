@@ -137,7 +137,7 @@ Public Class DrataVexTests
         Dim oSerial As DrataVex = Licensed()
         Dim sLog As String = ""
         Dim sPath As String = System.IO.Path.GetTempFileName()
-        Dim sText As String = New String("x"c, 298) & "AK"
+        Dim sText As String = New String("x"c, 300)
         System.IO.File.WriteAllText(sPath, sText)
         oSerial.SerialInit(11, 9600)
         Assert.Equal(DrataVex.SerialError.None, oSerial.SerialSendFile(sPath, sLog))
