@@ -4,7 +4,8 @@ Public Class DrataVex
 
     ''' <summary>
     ''' Every call in this class goes through this one control instance, including the calls made on
-    ''' the background reader thread.
+    ''' the background reader thread. A call that fills its Result String and the read of that string
+    ''' are made together under SyncLock gwscPort, so the two threads do not take each other's text.
     ''' </summary>
     Private gwscPort As New wscClass(0) '- WINSERCTRLCTRL.wscClass
     Private gPort As Integer '- Port Number To Open
@@ -176,9 +177,11 @@ Public Class DrataVex
             '- If Returned Value is negetive then there was an error setting the KeyCode
             If KeyCodeReturn < 0 Then
                 '- Report Error with WinSer Error Handler and Return Serial Error
-                gwscPort.fWinError(&H80) '- Reference WinSer Documentation
-                ' The fKeyCode call above has to run before any other call on the control.
-                gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                SyncLock gwscPort
+                    gwscPort.fWinError(&H80) '- Reference WinSer Documentation
+                    ' The fKeyCode call above has to run before any other call on the control.
+                    gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                End SyncLock
                 gCommumicating = False '- Unlock Communication
                 Return SerialError.BadKeyCode '- Return with Error
             End If
@@ -189,8 +192,10 @@ Public Class DrataVex
 
             '- If Error Reset Error and Report
             If gPortError < 0 Then
-                gwscPort.fWinError(&H80) '- Reference WinSer Documentation
-                gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                SyncLock gwscPort
+                    gwscPort.fWinError(&H80) '- Reference WinSer Documentation
+                    gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                End SyncLock
                 gCommumicating = False '- Unlock Communication
                 Return SerialError.Reset '- Return with Error
             End If
@@ -199,8 +204,10 @@ Public Class DrataVex
             gPortError = gwscPort.fBaud(gPort, iBaudRateTable)
 
             If gPortError < 0 Then
-                gwscPort.fWinError(&H80) '- Reference WinSer Documentation
-                gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                SyncLock gwscPort
+                    gwscPort.fWinError(&H80) '- Reference WinSer Documentation
+                    gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                End SyncLock
                 gCommumicating = False '- Unlock Communication
                 Return SerialError.Baud '- Return with Error
             End If
@@ -210,8 +217,10 @@ Public Class DrataVex
             gPortError = gwscPort.fDTR(gPort, System.Text.Encoding.ASCII.GetBytes("S")(0))
 
             If gPortError < 0 Then
-                gwscPort.fWinError(&H80) '- Reference WinSer Documentation
-                gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                SyncLock gwscPort
+                    gwscPort.fWinError(&H80) '- Reference WinSer Documentation
+                    gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                End SyncLock
                 gCommumicating = False '- Unlock Communication
                 Return SerialError.DTR '- Return with Error
             End If
@@ -221,8 +230,10 @@ Public Class DrataVex
             gPortError = gwscPort.fRTS(gPort, System.Text.Encoding.ASCII.GetBytes("S")(0))
 
             If gPortError < 0 Then
-                gwscPort.fWinError(&H80) '- Reference WinSer Documentation
-                gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                SyncLock gwscPort
+                    gwscPort.fWinError(&H80) '- Reference WinSer Documentation
+                    gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                End SyncLock
                 gCommumicating = False '- Unlock Communication
                 Return SerialError.RTS '- Return with Error
             End If
@@ -231,8 +242,10 @@ Public Class DrataVex
             gPortError = gwscPort.fCTS(gPort)
 
             If gPortError < 0 Then
-                gwscPort.fWinError(&H80) '- Reference WinSer Documentation
-                gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                SyncLock gwscPort
+                    gwscPort.fWinError(&H80) '- Reference WinSer Documentation
+                    gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                End SyncLock
                 gCommumicating = False '- Unlock Communication
                 Return SerialError.CTS '- Return with Error
             End If
@@ -244,8 +257,10 @@ Public Class DrataVex
             ' A negative return from the control means failure. This rule is used for every call
             ' on the control in this class.
             If gPortError < 0 Then
-                gwscPort.fWinError(&H80) '- Reference WinSer Documentation
-                gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                SyncLock gwscPort
+                    gwscPort.fWinError(&H80) '- Reference WinSer Documentation
+                    gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                End SyncLock
                 gCommumicating = False '- Unlock Communication
                 Return SerialError.Timeout '- Return with Error
             End If
@@ -256,8 +271,10 @@ Public Class DrataVex
             gPortError = gwscPort.fParms(gPort, 0, 0, 8)
 
             If gPortError < 0 Then
-                gwscPort.fWinError(&H80) '- Reference WinSer Documentation
-                gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                SyncLock gwscPort
+                    gwscPort.fWinError(&H80) '- Reference WinSer Documentation
+                    gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                End SyncLock
                 gCommumicating = False '- Unlock Communication
                 Return SerialError.Params '- Return with Error
             End If
@@ -266,8 +283,10 @@ Public Class DrataVex
             gPortError = gwscPort.fRxClear(gPort)
 
             If gPortError < 0 Then
-                gwscPort.fWinError(&H80) '- Reference WinSer Documentation
-                gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                SyncLock gwscPort
+                    gwscPort.fWinError(&H80) '- Reference WinSer Documentation
+                    gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                End SyncLock
                 gCommumicating = False '- Unlock Communication
                 Return SerialError.RxClear '- Return with Error
             End If
@@ -276,19 +295,21 @@ Public Class DrataVex
             gPortError = gwscPort.fTxClear(gPort)
 
             If gPortError < 0 Then
-                gwscPort.fWinError(&H80) '- Reference WinSer Documentation
-                gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                SyncLock gwscPort
+                    gwscPort.fWinError(&H80) '- Reference WinSer Documentation
+                    gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                End SyncLock
                 gCommumicating = False '- Unlock Communication
                 Return SerialError.TxClear '- Return with Error
             End If
 
-            '- If there is a dead thread we release it, so that we can
+            '- If there is a thread we stop or release it, so that we can
             '   start a new thread with the port re-initialized
             If tReadThread Is Nothing = False Then
-                ' A thread that has ended cannot be restarted, so only a dead thread is dropped
-                ' here before the new one is created.
+                ' A thread that has ended cannot be restarted, so a live thread is stopped and a
+                ' dead one dropped here before the new one is created.
                 If tReadThread.IsAlive Then
-                    'Do nothing
+                    tReadThread.Abort() '- Stop it so it is not left polling beside the new one
                 Else
                     tReadThread = Nothing
                 End If
@@ -343,13 +364,13 @@ Public Class DrataVex
 
     Public Function SerialClose() As SerialError
 
-        ' tReadThread is Nothing if SerialInit has not started a thread. In that case Abort
-        ' throws, the Catch returns SoftwareError, and fDone is not called.
+        ' tReadThread is Nothing if SerialInit has not started a thread or the thread has ended.
+        ' The port is closed in either case.
         Try
 
             '- Kill Thread
 
-            tReadThread.Abort()
+            If tReadThread Is Nothing = False Then tReadThread.Abort()
 
             '- Set Thread Variable to Null/Nothing
 
@@ -362,8 +383,10 @@ Public Class DrataVex
             '- Check For Errors
 
             If gPortError < 0 Then
-                gwscPort.fWinError(&H80) '- Reference WinSer Documentation
-                gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                SyncLock gwscPort
+                    gwscPort.fWinError(&H80) '- Reference WinSer Documentation
+                    gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                End SyncLock
                 Return SerialError.Done '- Return with Error
             End If
 
@@ -477,8 +500,10 @@ Public Class DrataVex
             If gPortError < 0 Then
 
                 '- Retrieve Error Reason
-                gwscPort.fWinError(&H80) '- Reference WinSer Documentation
-                gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                SyncLock gwscPort
+                    gwscPort.fWinError(&H80) '- Reference WinSer Documentation
+                    gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                End SyncLock
                 gCommumicating = False '- Unlock Communication
                 Return SerialError.PutS '- Return with Error
 
@@ -524,7 +549,6 @@ Public Class DrataVex
 
                 ' This branch returns None with empty sData.
                 LogAdd("Communication In Use") '- Already Doing Something
-                gCommumicating = False
                 Return SerialError.None
 
             End If
@@ -602,21 +626,23 @@ Public Class DrataVex
 
                     If Not ReadBuffer Is Nothing Then
 
-                        ' The buffer is taken and cleared while ReadBufferInUse is set, so the
-                        ' reader thread does not poll and append during that time.
+                        ' The buffer is taken and cleared under SyncLock Me, which the reader
+                        ' thread's append also takes, so no append falls between the two.
                         If ReadBuffer.Length > 0 Then
 
-                            '- Need to Set ReadBufferInUse because if we read in buffer then
-                            '   Serial Read Thread will continue to write to ReadBuffer
-                            ReadBufferInUse = True
+                            SyncLock Me
+                                '- Need to Set ReadBufferInUse because if we read in buffer then
+                                '   Serial Read Thread will continue to write to ReadBuffer
+                                ReadBufferInUse = True
 
-                            '- Read Data Has Come In, So Lets Read it for a while and collect all the data
-                            '   then push it back to ReadData
-                            sData = sData & ReadBuffer
+                                '- Read Data Has Come In, So Lets Read it for a while and collect all the data
+                                '   then push it back to ReadData
+                                sData = sData & ReadBuffer
 
-                            '- We must reset the ReadBuffer after fetching from it
-                            ReadBuffer = ""
-                            ReadBufferInUse = False
+                                '- We must reset the ReadBuffer after fetching from it
+                                ReadBuffer = ""
+                                ReadBufferInUse = False
+                            End SyncLock
 
                             ' A read error from the thread is checked only after some data has
                             ' been taken. The error is cleared before it is returned, so it is
@@ -731,8 +757,8 @@ Public Class DrataVex
             'Get Current Valid Port Numbers
             Dim sComPortList As String() = System.IO.Ports.SerialPort.GetPortNames()
 
-            ' Closes any port and reader thread left from earlier use before each candidate is
-            ' opened.
+            ' Closes any port and reader thread left from earlier use before the first candidate
+            ' is opened.
             SerialClose() 'Special put to make sure Nothing is Commumicating and Close Port
 
             Dim sComPort As String
@@ -818,6 +844,8 @@ Public Class DrataVex
                     '- by pass exception
                 End Try
 
+                SerialClose() 'Close this port before the next one is tried
+
             Next 'sComPort 
 
         Catch MyException As Exception
@@ -846,8 +874,10 @@ Public Class DrataVex
                 gPortError = gwscPort.fTxClear(gPort)
 
                 If gPortError < 0 Then
-                    gwscPort.fWinError(&H80) '- Reference WinSer Documentation
-                    gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                    SyncLock gwscPort
+                        gwscPort.fWinError(&H80) '- Reference WinSer Documentation
+                        gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                    End SyncLock
                     gCommumicating = False '- Unlock Communication
                     Return SerialError.TxClear '- Return with Error
                 End If
@@ -882,8 +912,10 @@ Public Class DrataVex
 
                 gPortError = gwscPort.fRxClear(gPort)
                 If gPortError < 0 Then
-                    gwscPort.fWinError(&H80) '- Reference WinSer Documentation
-                    gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                    SyncLock gwscPort
+                        gwscPort.fWinError(&H80) '- Reference WinSer Documentation
+                        gErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                    End SyncLock
                     gCommumicating = False '- Unlock Communication
                     Return SerialError.RxClear '- Return with Error
                 End If
@@ -913,11 +945,13 @@ Public Class DrataVex
 
     Public Function SerialSendFile(ByVal sFilePath As String, ByRef sLog As String) As SerialError
 
+        Dim fs As IO.FileStream = Nothing '- Closed in Finally, however the send ends
+
         Try
 
             ' The file is read and sent in chunks of at most 128 bytes. For example, a 300-byte
             ' file is sent as 128, 128 and 44 bytes.
-            Dim fs As IO.FileStream = IO.File.OpenRead(sFilePath)
+            fs = IO.File.OpenRead(sFilePath)
             Dim lLength As Integer = CInt(fs.Length)
             ' VB array bounds are inclusive, so this array holds lLength + 1 bytes. Each chunk is
             ' read into the array at its own offset.
@@ -983,6 +1017,10 @@ Public Class DrataVex
             gException = MyException
             Return SerialError.SoftwareError
 
+        Finally
+
+            If fs Is Nothing = False Then fs.Close()
+
         End Try
 
     End Function
@@ -1017,16 +1055,18 @@ Public Class DrataVex
             sMonth = Hex(&HF And iFirmwareInfo)
             sFirmwareVersion = sMonth & "." & sDay & "." & sYear
 
-            gPortError = gwscPort.fGetReg(EV_RING) '- Get Reason For READ (empty)
+            SyncLock gwscPort
+                gPortError = gwscPort.fGetReg(EV_RING) '- Get Reason For READ (empty)
 
-            ' Only a positive return is taken as success. Zero returns the Version error, just as
-            ' a negative value does.
-            If gPortError > 0 Then
-                sReason = gwscPort.fGetResultString()
-                sFirmwareVersion = sFirmwareVersion & " " & "RC: " & sReason.Trim()
-            Else
-                Return SerialError.Version '- Return with Error
-            End If
+                ' Only a positive return is taken as success. Zero returns the Version error, just as
+                ' a negative value does.
+                If gPortError > 0 Then
+                    sReason = gwscPort.fGetResultString()
+                    sFirmwareVersion = sFirmwareVersion & " " & "RC: " & sReason.Trim()
+                Else
+                    Return SerialError.Version '- Return with Error
+                End If
+            End SyncLock
 
             sVersion = sFirmwareVersion
 
@@ -1146,29 +1186,36 @@ Public Class DrataVex
                         ' Change is aimed to send all.  I doubt that a full buffer read would be a problem
                         ' but it is possible.  System does not use carriage delim.  Leave ICOMP though as
                         ' it was.
-                        eError = gwscPort.fGets(gPort, EV_RING)
-                        If eError < 0 Then
-                            '- Retrieve Error Reason
-                            gwscPort.fWinError(&H80) '- Reference WinSer Documentation
-                            ' The thread does not stop on a read error. It records the error for
-                            ' SerialReadData and keeps polling.
-                            oSelf.ReadError = SerialError.ThreadRead
-                            Dim sError As String = gwscPort.fGetResultString() '- Set the String for Error Reporting
-                            oSelf.ReadErrorString = sError
-                        ElseIf eError > 0 Then
-                            Dim sData As String
-                            sData = gwscPort.fGetResultString()
-                            '- Check to see if Got something, we ask for a byte at a time
-                            '   so everytime we get something it needs to go on the buffer
-                            If sData <> "" Then
-                                ' The flag is set around the append so that a caller which sees it
-                                ' set will wait.
-                                oSelf.ReadBufferInUse = True
-                                oSelf.ReadBuffer &= sData
-                                oSelf.ReadBufferInUse = False
-                                sData = ""
+                        ' fGets and the read of its Result String are made under SyncLock gwscPort,
+                        ' as each caller's call that fills that string and its read are.
+                        SyncLock gwscPort
+                            eError = gwscPort.fGets(gPort, EV_RING)
+                            If eError < 0 Then
+                                '- Retrieve Error Reason
+                                gwscPort.fWinError(&H80) '- Reference WinSer Documentation
+                                ' The thread does not stop on a read error. It records the error for
+                                ' SerialReadData and keeps polling.
+                                oSelf.ReadError = SerialError.ThreadRead
+                                Dim sError As String = gwscPort.fGetResultString() '- Set the String for Error Reporting
+                                oSelf.ReadErrorString = sError
+                            ElseIf eError > 0 Then
+                                Dim sData As String
+                                sData = gwscPort.fGetResultString()
+                                '- Check to see if Got something, we ask for a byte at a time
+                                '   so everytime we get something it needs to go on the buffer
+                                If sData <> "" Then
+                                    ' The flag is set around the append so that a caller which sees it
+                                    ' set will wait. The append is made under SyncLock oSelf, which the
+                                    ' callers also take to read and clear the buffer.
+                                    SyncLock oSelf
+                                        oSelf.ReadBufferInUse = True
+                                        oSelf.ReadBuffer &= sData
+                                        oSelf.ReadBufferInUse = False
+                                    End SyncLock
+                                    sData = ""
+                                End If
                             End If
-                        End If
+                        End SyncLock
                     End If
                 End If
 
@@ -1223,11 +1270,13 @@ Public Class DrataVex
 
                     If bTimedOut = False Then  '-- ReadData is not in use, we are OFF TimeOut
 
-                        ' The flag is set around the clear so the reader thread does not append at
-                        ' the same moment.
-                        ReadBufferInUse = True
-                        ReadBuffer = ""
-                        ReadBufferInUse = False
+                        ' The clear is made under SyncLock Me, as the reader thread's append is,
+                        ' so the two do not happen at the same moment.
+                        SyncLock Me
+                            ReadBufferInUse = True
+                            ReadBuffer = ""
+                            ReadBufferInUse = False
+                        End SyncLock
 
                         Return SerialError.None
 

@@ -49,16 +49,22 @@ Public Class DrataVexTests
     End Sub
 
     <Fact>
-    Public Sub SerialClose_WithoutInitIsASoftwareError()
+    Public Sub SerialClose_ClosesThePortAlsoWithoutAReaderThread()
         Dim oSerial As DrataVex = Licensed()
-        Assert.Equal(DrataVex.SerialError.SoftwareError, oSerial.SerialClose())
-        Assert.StartsWith("Serial Software Error", oSerial.ErrorMessage(DrataVex.SerialError.SoftwareError))
+        Assert.Equal(DrataVex.SerialError.Baud, oSerial.SerialInit(9, 4800))
+        Assert.True(oSerial.SerialIsOpen())
+        Assert.Equal(DrataVex.SerialError.None, oSerial.SerialClose())
+        Assert.False(oSerial.SerialIsOpen())
     End Sub
 
     <Fact>
-    Public Sub SerialClose_ThenInitKeepsTheNewReaderThread()
+    Public Sub SerialInit_AgainOrAfterCloseLeavesOneLiveReaderThread()
         Dim oSerial As DrataVex = Licensed()
+        Dim fiReadThread As System.Reflection.FieldInfo = GetType(DrataVex).GetField("tReadThread", System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance)
         Assert.Equal(DrataVex.SerialError.None, oSerial.SerialInit(5, 9600))
+        Dim tFirst As System.Threading.Thread = fiReadThread.GetValue(oSerial)
+        Assert.Equal(DrataVex.SerialError.None, oSerial.SerialInit(5, 9600))
+        Assert.True(tFirst.Join(1000))
         For iRound As Integer = 1 To 10
             Assert.Equal(DrataVex.SerialError.None, oSerial.SerialClose())
             Assert.Equal(DrataVex.SerialError.None, oSerial.SerialInit(5, 9600))
@@ -143,8 +149,12 @@ Public Class DrataVexTests
         Assert.Equal(DrataVex.SerialError.None, oSerial.SerialSendFile(sPath, sLog))
         Assert.Equal(sText, wscClass.Device(10).Received)
         Assert.Contains("Write 44 Characters", sLog)
-        Assert.Equal(DrataVex.SerialError.SoftwareError, oSerial.SerialSendFile(sPath & ".missing", sLog))
+        System.IO.File.WriteAllText(sPath, sText) '- The file is free again after the send
         oSerial.SerialClose()
+        Assert.Equal(DrataVex.SerialError.PutS, oSerial.SerialSendFile(sPath, sLog))
+        System.IO.File.WriteAllText(sPath, sText) '- and after a send that fails to write
+        Assert.Equal(DrataVex.SerialError.SoftwareError, oSerial.SerialSendFile(sPath & ".missing", sLog))
+        Assert.StartsWith("Serial Software Error", oSerial.ErrorMessage(DrataVex.SerialError.SoftwareError))
     End Sub
 
     <Fact>
