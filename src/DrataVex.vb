@@ -1196,8 +1196,7 @@ Public Class DrataVex
                                 ' The thread does not stop on a read error. It records the error for
                                 ' SerialReadData and keeps polling.
                                 oSelf.ReadError = SerialError.ThreadRead
-                                Dim sError As String = gwscPort.fGetResultString() '- Set the String for Error Reporting
-                                oSelf.ReadErrorString = sError
+                                oSelf.ReadErrorString = gwscPort.fGetResultString() '- Set the String for Error Reporting
                             ElseIf eError > 0 Then
                                 Dim sData As String
                                 sData = gwscPort.fGetResultString()
