@@ -607,8 +607,8 @@ Public Class DrataVex
                     ii = ii + 1
 
                     '- Sleep a Step, so the other code (Serial Thread) gets a Chance to unlock ReadBufferInUse
-                    System.Threading.Thread.Sleep(20)
-                    iMilliSeconds = iMilliSeconds + 20
+                    System.Threading.Thread.Sleep(giTimeoutDelay)
+                    iMilliSeconds = iMilliSeconds + giTimeoutDelay
 
                     '- If Total Time is More than maximum time we need to stop trying so exit the do loop
                     If iMilliSeconds >= iMillisecondTimeout Then
